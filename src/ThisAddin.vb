@@ -510,7 +510,7 @@ Public Class ThisAddIn
         ' the local address.
         Try
             If My.Settings.machineAlias.Substring(0, 3) = "dev" Then target = "https://dev.slideserver.example"
-            If My.Settings.machineAlias.Substring(0, 5) = "local" Then target = "http://192.168.0.72:3000"
+            If My.Settings.machineAlias.Substring(0, 5) = "local" Then target = My.Settings.localServer
         Catch ex As ArgumentOutOfRangeException
             'string not long enough
         End Try
