@@ -49,7 +49,7 @@ Public Class HostForm
         CallBack(CStr(ui.Attribute("onLoad")), Me)
     End Sub
 
-    Private Function GetService(ByVal serviceType As Type) As Object Implements IServiceProvider.GetService
+    Private Function ServiceFor(ByVal serviceType As Type) As Object Implements IServiceProvider.GetService
         Return If(serviceType Is GetType(Application), App, Nothing)
     End Function
 
@@ -109,7 +109,7 @@ Public Class HostForm
         RibbonControls(id).Text = text
     End Sub
 
-    Public Sub Invalidate() Implements IRibbonUI.Invalidate
+    Public Sub InvalidateRibbon() Implements IRibbonUI.Invalidate
         For Each id In refreshers.Keys.ToList()
             InvalidateControl(id)
         Next
