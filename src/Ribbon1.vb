@@ -213,6 +213,8 @@ Public Class Ribbon1
 
     Public Sub OnSupport(ByVal _control As Office.IRibbonControl)
         Dim url As String = "https://support.example/?src=addIn&action=support"
+        ' Mono's shell-open of an address never starts the desktop opener, so on Unix it is named.
+        If Environment.OSVersion.Platform = PlatformID.Unix Then Process.Start("xdg-open", url) : Exit Sub
         Process.Start(url)
     End Sub
 

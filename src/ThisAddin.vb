@@ -142,13 +142,13 @@ Public Class ThisAddIn
         ' Synch slide sharing
         SyncSlideSharing(Pres)
 
+        ' Synch basic data for new presentation, which also names its image folder for the export
+        SyncPresentationData(Pres)
+
         ' Set export parameters, export slides, create montage
         If My.Settings.shareSlides Then
             ExportAll(Pres)
         End If
-
-        ' Synch basic data for new presentation
-        SyncPresentationData(Pres)
 
     End Sub
 
