@@ -201,7 +201,9 @@ Public Class Ribbon1
     End Sub
 
     Public Sub OnViewLog(ByVal _control As Office.IRibbonControl)
-        ' Opens the default file log writer's current file in Notepad.
+        ' Opens the default file log writer's current daily file in Notepad; My.Application's log
+        ' object set up in the async start-up is not the one seen here, so the schedule is set again.
+        My.Application.Log.DefaultFileLogWriter.LogFileCreationSchedule = Logging.LogFileCreationScheduleOption.Daily
         Dim LogFileName As String = My.Application.Log.DefaultFileLogWriter.FullLogFileName
         Process.Start("notepad.exe", LogFileName)
     End Sub

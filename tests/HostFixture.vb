@@ -106,15 +106,40 @@ Public Class HostFixture
     End Sub
 
     Public Shared Function LogText() As String
-        Dim name = LogFile()
-        Using reader As New StreamReader(New FileStream(name, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+        Using reader As New StreamReader(New FileStream(LogFile(), FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
             Return reader.ReadToEnd()
         End Using
     End Function
 
-    ''' <summary>The daily log, as the add-in's window thread names it.</summary>
+    ''' <summary>Today's daily log, named after the add-in's log writer base name.</summary>
     Public Shared Function LogFile() As String
-        Return Run(Function() PPT_Monitor_add_in.My.Application.Log.DefaultFileLogWriter.FullLogFileName)
+        Dim writer = PPT_Monitor_add_in.My.Application.Log.DefaultFileLogWriter
+        Return Path.Combine(Path.GetDirectoryName(writer.FullLogFileName), writer.BaseFileName & DateTime.Today.ToString("-yyyy-MM-dd") & ".log")
+    End Function
+
+    ''' <summary>The settings as saved, read again as at a restart, leaving the add-in's own in memory.</summary>
+    Friend Shared Function SavedSettings() As MySettings
+        Return New MySettings()
+    End Function
+
+    ''' <summary>Waits until the add-in has sent nothing for a second, so no heartbeat reply is still on its way.</summary>
+    Public Shared Sub Settle()
+        WaitFor(Function() DateTime.Now - Server.LastRequest > TimeSpan.FromSeconds(1), "a quiet second")
+    End Sub
+
+    ''' <summary>Turns slide sharing on for the active presentation, kept on by the dashboard.</summary>
+    Public Shared Sub ShareSlides()
+        WriteState(New JObject From {{"shareSlides", True}})
+        Run(Sub() If Not CType(Host.RibbonControls("slidePreviews"), CheckBox).Checked Then Host.Press("slidePreviews"))
+    End Sub
+
+    ''' <summary>Connects, puts commands for this machine in the dashboard's state and sends an event, so
+    ''' that a heartbeat fetches them; returns the event the add-in sends in answer.</summary>
+    Public Shared Function Command(ByVal commands As JObject, ByVal answer As String) As Dictionary(Of String, String)
+        Connect()
+        WriteState(commands)
+        Run(Sub() Host.App.AddPresentation())
+        Return EventSent(answer)
     End Function
 
     ''' <summary>The exported image of a slide, wherever its presentation's folder is.</summary>

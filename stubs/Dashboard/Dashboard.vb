@@ -20,6 +20,8 @@ Public Class Dashboard
     ''' <summary>Every accepted event's fields, with the machine id under "machineId".</summary>
     Public ReadOnly Events As New List(Of Dictionary(Of String, String))
     Private ReadOnly lastSent As New Dictionary(Of String, Dictionary(Of String, String))
+    ''' <summary>When the last request of any kind arrived.</summary>
+    Public LastRequest As DateTime = DateTime.Now
 
     Public Sub New(ByVal stateFile As String, ByVal address As String)
         Me.stateFile = Path.GetFullPath(stateFile)
@@ -41,6 +43,7 @@ Public Class Dashboard
             Dim context As HttpListenerContext
             Try
                 context = Await listener.GetContextAsync()
+                LastRequest = DateTime.Now
             Catch ex As Exception When TypeOf ex Is ObjectDisposedException OrElse TypeOf ex Is HttpListenerException
                 Return
             End Try

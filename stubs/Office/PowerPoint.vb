@@ -272,6 +272,8 @@ Namespace Microsoft.Office.Interop.PowerPoint
             Presentations.List.Add(pres)
             Dim wn As New DocumentWindow(Me, pres)
             Windows.List.Add(wn)
+            ' A new window is in front while its presentation's events run; WindowActivate follows them.
+            activeWindow = wn
             Return wn
         End Function
 
