@@ -158,6 +158,7 @@ Module HeartBeat
                                     ' Refresh ribbon
                                     Globals.ThisAddIn.ribbonUI.InvalidateControl("enabled")
                                     Globals.ThisAddIn.ribbonUI.InvalidateControl("slidePreviews")
+                                    Globals.ThisAddIn.ribbonUI.InvalidateControl("statusLabel")
                                 End If
                                 ' Deauthorising also clears the show ID and API key that every
                                 ' request URL is built from.
@@ -175,10 +176,11 @@ Module HeartBeat
                                     Globals.ThisAddIn.ribbonUI.InvalidateControl("apiKey")
                                     Globals.ThisAddIn.ribbonUI.InvalidateControl("statusLabel")
                                 End If
-                            ' Any status other than 200 is treated as the server refusing access;
-                            ' later ticks skip their work while the add-in Status stays
-                            ' notAuthorised.
-                            Case Else   ' 403
+                            ' A refusal (403, or any other status below 500) marks the add-in
+                            ' notAuthorised, and later ticks skip their work while Status stays so;
+                            ' a server error (500 and above) changes nothing, so the next tick
+                            ' tries again.
+                            Case Is < HttpStatusCode.InternalServerError   ' 403
                                 Globals.ThisAddIn.Status = "notAuthorised"
                                 Globals.ThisAddIn.ribbonUI.InvalidateControl("statusLabel")
                         End Select

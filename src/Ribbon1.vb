@@ -182,9 +182,9 @@ Public Class Ribbon1
 
     Public Sub OnToggleSlides(ByVal _control As Office.IRibbonControl, ByVal isPressed As Boolean)
         Globals.ThisAddIn.setSlideShare(isPressed)
-        ' Turning sharing on exports the whole active presentation at once; turning it off only
-        ' updates the flag.
-        If isPressed Then Globals.ThisAddIn.ExportAll(Globals.ThisAddIn.Application.ActivePresentation)
+        ' Turning sharing on exports the whole active presentation, if one is open, at once;
+        ' turning it off only updates the flag.
+        If isPressed And Globals.ThisAddIn.Application.Presentations.Count > 0 Then Globals.ThisAddIn.ExportAll(Globals.ThisAddIn.Application.ActivePresentation)
     End Sub
 
     Public Sub OnToggleEnable(ByVal _control As Office.IRibbonControl, ByVal isPressed As Boolean)

@@ -90,7 +90,7 @@ Public Class ThisAddIn
             ef.Show()
             ef.Update()
             ExportAll(Application.ActivePresentation)
-            ef.Hide()
+            ef.Close()
         End If
 
     End Sub
@@ -218,7 +218,7 @@ Public Class ThisAddIn
             ef.Show()
             ef.Update()
             ExportDirtySlides(Wn.Presentation)
-            ef.Hide()
+            ef.Close()
             If Application.Windows.Count > 0 Then 'slides were exported in edit view, need to re-activate slideshow window
                 Application.Windows(1).Activate()
             End If
@@ -395,7 +395,7 @@ Public Class ThisAddIn
         Pres.Tags.Add("CYNOTIXDIRTY", "false")
 
         LogMessage("Export all complete - " & Pres.Slides.Count & " slides exported.")
-        ef.Hide()
+        ef.Close()
 
     End Sub
 
@@ -482,7 +482,7 @@ Public Class ThisAddIn
         ' Base64 characters. Of the Base64 alphabet only the slash is among the characters removed
         ' below, so plus and equals signs stay.
         Dim hasher = MD5.Create()
-        Dim encodedString = System.Text.Encoding.ASCII.GetBytes(Pres.FullName)
+        Dim encodedString = System.Text.Encoding.UTF8.GetBytes(Pres.FullName)
         Dim hash = hasher.ComputeHash(encodedString)
         base64Hash = Convert.ToBase64String(hash)
 
@@ -541,8 +541,8 @@ Public Class ThisAddIn
         ' Fire App event
         SendEvent("Slide sharing " & IIf(My.Settings.shareSlides, "enabled", "disabled"), False)
 
-        ' Delete image directory if not sharing
-        If Enabled = False Then
+        ' Delete image directory if not sharing and a presentation is open
+        If Enabled = False And Application.Presentations.Count > 0 Then
             DeleteImageDirectory(Application.ActivePresentation)
         End If
 

@@ -10,7 +10,7 @@ Public Class HostFixture
     Public Shared ReadOnly OpenedList As String = Path.Combine(Folder, "opened.txt")
     Public Shared Host As HostForm
     Public Shared Server As Dashboard
-    Private Shared ReadOnly StateFile As String = Path.Combine(Folder, "state.json")
+    Public Shared ReadOnly StateFile As String = Path.Combine(Folder, "state.json")
 
     Public Sub New()
         ' The test runner's config file is in force, so the local address is pointed at the stand-in here.
@@ -131,6 +131,8 @@ Public Class HostFixture
 
     ''' <summary>Turns slide sharing on for the active presentation, kept on by the dashboard.</summary>
     Public Shared Sub ShareSlides()
+        ' Waits first, so that a heartbeat already on its way cannot turn sharing on without the press.
+        Settle()
         WriteState(New JObject From {{"shareSlides", True}})
         Run(Sub() If Not CType(Host.RibbonControls("slidePreviews"), CheckBox).Checked Then Host.Press("slidePreviews"))
     End Sub

@@ -41,6 +41,15 @@ Public Class JobTests
     <Fact>
     Public Sub StoppedDashboardShowsOffline()
         Fixture.Connect()
+        ' A server error on one heartbeat (an unreadable state file) leaves the add-in connected and beating.
+        File.WriteAllText(HostFixture.StateFile, "")
+        Dim broken = DateTime.Now
+        Fixture.WaitFor(Function() Fixture.Server.LastRequest > broken, "a heartbeat answered 500")
+        Fixture.Settle()
+        Fixture.WriteState(New JObject)
+        Dim mended = DateTime.Now
+        Fixture.WaitFor(Function() Fixture.Server.LastRequest > mended, "the next heartbeat")
+        Assert.Equal("Connected", Fixture.Text("statusLabel"))
         Fixture.Server.Stop()
         Try
             Fixture.WaitFor(Function() Fixture.Text("statusLabel") = "Offline", "Offline", 30)
@@ -147,6 +156,21 @@ Public Class JobTests
         Fixture.Run(Sub() Fixture.Host.App.StartShow(opened))
         Assert.True(Fixture.EventSent("Next").ContainsKey("slide"), "an opened shared presentation attaches its slides")
         Fixture.Run(Sub() Fixture.Host.App.EndShow())
+
+        ' With no presentation open, turning sharing off from the ribbon completes.
+        Fixture.Settle()
+        Dim errors As New StringWriter
+        Fixture.Run(Sub()
+                        For Each pres In Fixture.Host.App.Presentations.ToList()
+                            Fixture.Host.App.ClosePresentation(pres)
+                        Next
+                        If Not Fixture.Pressed("slidePreviews") Then Fixture.Host.Press("slidePreviews")
+                        Dim before = Console.Error
+                        Console.SetError(errors)
+                        Fixture.Host.Press("slidePreviews")
+                        Console.SetError(before)
+                    End Sub)
+        Assert.Equal("", errors.ToString())
     End Sub
 
     <Fact>
