@@ -93,8 +93,8 @@ Public Class HostFixture
 
     ''' <summary>Logs in as a user would and waits until the add-in is enabled and connected.</summary>
     Public Shared Sub Connect(Optional ByVal machineName As String = "local1")
-        WriteState(New JObject)
         Settle()
+        WriteState(New JObject)
         Run(Sub()
                 If Host.App.Presentations.Count = 0 Then Host.App.AddPresentation()
                 If Not CType(Host.RibbonControls("enabled"), CheckBox).Checked Then Host.Press("enabled")

@@ -149,8 +149,8 @@ Public Class JobTests
         Fixture.Run(Sub() Fixture.Host.App.Windows(Fixture.Host.App.Windows.Count - 1).Activate())
         Assert.False(Fixture.Pressed("slidePreviews"))
         ' The dashboard keeps sharing on from here, whichever of the add-in's events it reads last.
-        Fixture.WriteState(New JObject From {{"shareSlides", True}})
         Fixture.Settle()
+        Fixture.WriteState(New JObject From {{"shareSlides", True}})
         Fixture.Run(Sub() Fixture.Host.App.Windows(Fixture.Host.App.Windows.Count).Activate())
         Assert.True(Fixture.Pressed("slidePreviews"))
         Fixture.Settle()
