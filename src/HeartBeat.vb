@@ -116,7 +116,7 @@ Module HeartBeat
                 Dim deepSleepText As String = "0"
                 If deepSleep Then deepSleepText = "1"
                 Dim requestUrl =
-                        My.Settings.server & "/api/v1/heartbeat?id=" & Globals.ThisAddIn.PptMachine.computerId &
+                        My.Settings.server & "/api/v1/heartbeat?id=" & Globals.ThisAddIn.PptMachine.ComputerId &
                         "&apiKey=" & My.Settings.api_key &
                         "&showId=" & My.Settings.eventId & "&count=" & heartbeatCount &
                         "&sleep=" & sleepText & "&deepSleep=" & deepSleepText

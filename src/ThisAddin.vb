@@ -31,7 +31,7 @@ Public Class ThisAddIn
     Private ReadOnly webClient As New System.Net.WebClient()
     Private ribbonObj As Office.IRibbonExtensibility
     Public ribbonUI As Office.IRibbonUI
-    Private ReadOnly strHeartbeatUrl As String = My.Settings.server & "/api/v1/heartbeat?id=" & PptMachine.computerId & "&apiKey=" & My.Settings.api_key & "&accountId=" & My.Settings.eventId
+    Private ReadOnly strHeartbeatUrl As String = My.Settings.server & "/api/v1/heartbeat?id=" & PptMachine.ComputerId & "&apiKey=" & My.Settings.api_key & "&accountId=" & My.Settings.eventId
     Public Status As String
     Public Online As Boolean ' marks if we have heartbeat connection
     Private Exporting As Boolean 'is true when we are in the process of exporting slides - used so that export delay doesn't gum up state machine
@@ -131,7 +131,7 @@ Public Class ThisAddIn
     'fire an event when a presentation is opened
     Private Sub Application_PresentationOpen(ByVal Pres As Presentation) Handles Application.PresentationOpen
 
-        LogMessage("Show opened: " & PptMachine.Filename)
+        LogMessage("Show opened: " & PptMachine.FileName)
 
         ' Fire an event
         SendEvent("File open", False)
@@ -164,7 +164,7 @@ Public Class ThisAddIn
         PptMachine.CurrentSlide = 0
         PptMachine.BuildCount = 0
         PptMachine.BuildPos = 0
-        PptMachine.Filename = ""
+        PptMachine.FileName = ""
         PptMachine.FileCreated = ""
         PptMachine.FileLastWrite = ""
 
@@ -179,7 +179,7 @@ Public Class ThisAddIn
     'fire an event when a presentation is saved 
     Private Sub Application_PresentationSaved(ByVal Pres As Presentation) Handles Application.PresentationSave
 
-        PptMachine.Filename = Pres.Name
+        PptMachine.FileName = Pres.Name
 
         LogMessage("Show saved: " & PptMachine.FileName)
 
@@ -444,7 +444,7 @@ Public Class ThisAddIn
         PptMachine.SlideCount = Pres.Slides.Count
         PptMachine.FileName = Pres.Name
         PptMachine.FilePath = Pres.Path
-        PptMachine.saved = Pres.Saved
+        PptMachine.Saved = Pres.Saved
 
         ' For an unsaved presentation Path is empty, so fullpath is just a backslash and the name,
         ' File.Exists fails and both date fields become empty.

@@ -26,7 +26,7 @@ Partial Public Class ThisAddIn
         LogMessage("Log path is: " & My.Application.Log.DefaultFileLogWriter.FullLogFileName)
 
         ' Show basic machine info in log
-        LogMessage("Machine GUID is " & PptMachine.computerId)
+        LogMessage("Machine GUID is " & PptMachine.ComputerId)
         LogMessage("IP Address is " & PptMachine.CurrentIp)
         LogMessage("Hostname is " & PptMachine.HostName)
 
