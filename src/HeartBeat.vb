@@ -180,7 +180,7 @@ Module HeartBeat
                             ' notAuthorised, and later ticks skip their work while Status stays so;
                             ' a server error (500 and above) changes nothing, so the next tick
                             ' tries again.
-                            Case Is < HttpStatusCode.InternalServerError   ' 403
+                            Case Is < HttpStatusCode.InternalServerError
                                 Globals.ThisAddIn.Status = "notAuthorised"
                                 Globals.ThisAddIn.ribbonUI.InvalidateControl("statusLabel")
                         End Select

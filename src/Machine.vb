@@ -28,9 +28,9 @@ Public Class Machine
     Public Saved As Boolean
 
     Public Sub New()
-        ' When the stored id equals the compared value, a fresh GUID is generated and saved at
-        ' once, so later constructions reuse the same id.
-        If My.Settings.machineId.ToString() = "00000000-0000-0000-0000-000000000000" Then
+        ' When the stored id is empty, a fresh GUID is generated and saved at once, so later
+        ' constructions reuse the same id.
+        If My.Settings.machineId = Guid.Empty Then
             My.Settings.machineId = Guid.NewGuid()
             My.Settings.Save()
         End If

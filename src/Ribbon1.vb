@@ -68,7 +68,6 @@ Public Class Ribbon1
     End Function
 
     Public Function GetVersion(_control As IRibbonControl) As Object
-        Dim bugfixVersion As Integer = Assembly.GetExecutingAssembly().GetName().Version.Revision
         Return "Add-in v" + Assembly.GetExecutingAssembly().GetName().Version.ToString
     End Function
 

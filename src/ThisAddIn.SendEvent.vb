@@ -101,12 +101,10 @@ Partial Public Class ThisAddIn
 
         ' Set machine ID and Show ID in header
 
-        Dim guid As Object
-
         ' Each call uses its own new client, so these headers are added once per request and never
         ' pile up.
         client.DefaultRequestHeaders.Add("x-api-key", My.Settings.api_key)
-        guid = client.DefaultRequestHeaders.Add("x-machine-id", PptMachine.ComputerId)
+        client.DefaultRequestHeaders.Add("x-machine-id", PptMachine.ComputerId)
         client.DefaultRequestHeaders.Add("x-show-id", My.Settings.eventId)
 
         Dim ResponseMsg As String = ""
